@@ -536,7 +536,7 @@ Public Class Batmobile
 
         ''Shoot the minigun according to the direction
         Sub shoot(dir As Vector3)
-            If Now.Subtract(timer).Milliseconds > 30 Then  ''Time between the shootings (just to avoid a fast looped shooting)
+            If Now.Subtract(timer).TotalMilliseconds > 30 Then  ''Time between the shootings (just to avoid a fast looped shooting)
                 timer = Now
 
                 dir.Z += Me.pitchFix  ''Some fix for pitch
@@ -615,6 +615,95 @@ Public Class Batmobile
 
 #End Region
 
+    ''' <summary>
+    ''' Reads the settings, builds the menu, creates the helpers and the world objects, and
+    ''' hands the events to their handlers.
+    ''' </summary>
+    Public Sub New()
+        Me.Interval = 10
+        hkCallBatmobile = [Enum].Parse(GetType(Keys), settingsGetString("hkCallBatmobile", "general", "B"), True)
+        hkSwitchGun = [Enum].Parse(GetType(Keys), settingsGetString("hkSwitchGun", "general", "X"), True)
+        hkMinigun = [Enum].Parse(GetType(Keys), settingsGetString("hkMinigun", "general", "D1"), True)
+        hkRocket = [Enum].Parse(GetType(Keys), settingsGetString("hkRocket", "general", "D2"), True)
+        hkDropGrenades = [Enum].Parse(GetType(Keys), settingsGetString("hkDropGrenades", "general", "D3"), True)
+        hkThrowFlames = [Enum].Parse(GetType(Keys), settingsGetString("hkThrowFlames", "general", "Z"), True)
+        hkReleaseSmoke = [Enum].Parse(GetType(Keys), settingsGetString("hkReleaseSmoke", "general", "C"), True)
+        sCarModel = settingsGetString("sCarModel", "general", "INFERNUS")
+        sBatmanModel = settingsGetString("sBatmanModel", "general", "M_Y_MULTIPLAYER")
+        bBatmobileIndestructible = (settingsGetString("bBatmobileIndestructible", "general", "1") = "1")
+        bUseCustomRes = (settingsGetString("bUseCustomRes", "general", "0") = "1")
+        custom_width = settingsGetString("custom_width", "general", "1680")
+        custom_height = settingsGetString("custom_height", "general", "1050")
+        Settings.Save()  ''Writes in the options that were missing
+
+        mCarModel = New Model(sCarModel)
+        mBatmanModel = New Model(sBatmanModel)
+        mPlayerModel = Player.Model
+        mGrenade = New Model("w_grenade")
+        animSetCarIdle = New AnimationSet("veh@std")
+        animSetCarConv = New AnimationSet("veh@low_conv")
+
+        ''The drawing is laid out for a 1680 x 1050 screen
+        If bUseCustomRes Then
+            width_Coef = custom_width / 1680
+            height_Coef = custom_height / 1050
+        Else
+            width_Coef = Game.Resolution.Width / 1680
+            height_Coef = Game.Resolution.Height / 1050
+        End If
+
+        mMenu = New Menuz("Batmobile", Player)
+        mMenu.width_Coef = width_Coef
+        mMenu.height_Coef = height_Coef
+        mMenu.addItem("call", "Call the Batmobile", "")
+        mMenu.addItem("gun", "Switch gun: ", "Minigun")
+        mMenu.addItem("flames", "Throw flames", "")
+        mMenu.addItem("smoke", "Release smoke", "")
+        mMenu.addItem("tires", "Fix tires", "")
+        mMenu.addItem("model", "Change player model", "")
+        mMenu.addItem("indestructible", "Indestructible: ", bBatmobileIndestructible)
+        mMenu.addItem("close", "Close", "")
+        bModOK = True
+
+        OH = New ObjectsHandler
+        OH.createObjects()
+        clothesBack = New ClothesBackup
+        Grenades = New List(Of TGrenade)
+        rocketTargets_Vehicles = New List(Of Vehicle)
+        rocketLeft = New Rocket("cj_rpg_rocket", 1000, Vector3.Zero.Around(1000))
+        rocketLeft.OH = OH
+        OH.hideObject(rocketLeft.r)
+        rocketRight = New Rocket("cj_rpg_rocket", 1000, Vector3.Zero.Around(1000))
+        rocketRight.OH = OH
+        OH.hideObject(rocketRight.r)
+        rocketBase_left = World.CreateObject("w_rocket", Vector3.Zero.Around(1000))
+        rocketBase_right = World.CreateObject("w_rocket", Vector3.Zero.Around(1000))
+        OH.hideObject(rocketBase_left)
+        OH.hideObject(rocketBase_right)
+        rocketBase_Attach.X = 1  ''Retracted
+        rocketLaunchStep = 1
+
+        engineSoundObject = World.CreateObject("cj_dart_1", Vector3.Zero.Around(300) + Vector3.WorldDown * 100)
+        engineSoundObject.Collision = False
+        engineSoundObject.FreezePosition = True
+        engineSoundObject.Visible = False
+        engineJetSoundObject = World.CreateObject("cj_dart_1", Vector3.Zero.Around(300) + Vector3.WorldDown * 100)
+        engineJetSoundObject.Collision = False
+        engineJetSoundObject.FreezePosition = True
+        engineJetSoundObject.Visible = False
+        engineSoundDist = 50
+        engineJetSoundDist = 20
+
+        AddHandler Tick, AddressOf general_tick
+        AddHandler MyBase.KeyDown, AddressOf keyDown
+        AddHandler MyBase.KeyUp, AddressOf keyUp
+        AddHandler PerFrameDrawing, AddressOf GraphicsEventHandler
+        AddHandler ConsoleCommand, AddressOf console_CMD
+        BindScriptCommand("show", AddressOf mainMenuShow)
+        BindScriptCommand("close", AddressOf mainMenuClose)
+        bModLoaded = True
+    End Sub
+
 #Region "Batman stuff"
     ''' <summary>
     ''' Reports a show command to the main menu
@@ -670,7 +759,7 @@ Public Class Batmobile
                     ' timeCount rises by 20 per draw call, not by real time, so the default 3000
                     ' lasts 150 draws.
                     timeCount += 20
-                    drawTextWithEffect(e, sMsg, x * height_Coef, 950)
+                    drawTextWithEffect(e, sMsg, x, 950)
                 End If
             End If
         End Sub
@@ -1674,7 +1763,7 @@ Ignore_Bring:
     Public Shared Sub drawTextWithEffect(e As GTA.GraphicsEventArgs, text As String, x As Double, y As Double)
         ' The backdrop bar is 29 high and starts 11 below y. The text is drawn twice: black offset
         ' by 2 as a shadow, then light grey on top.
-        e.Graphics.DrawRectangle(840 * Batmobile.height_Coef, (y + 11) * Batmobile.height_Coef, 1680 * Batmobile.width_Coef, 29 * Batmobile.height_Coef, Color.FromArgb(100, 0, 0, 0))
+        e.Graphics.DrawRectangle(840 * Batmobile.width_Coef, (y + 11) * Batmobile.height_Coef, 1680 * Batmobile.width_Coef, 29 * Batmobile.height_Coef, Color.FromArgb(100, 0, 0, 0))
         e.Graphics.DrawText(text, (x + 2) * Batmobile.width_Coef, (y + 2) * Batmobile.height_Coef, Color.Black)
         e.Graphics.DrawText(text, x * Batmobile.width_Coef, y * Batmobile.height_Coef, Color.FromArgb(255, 200, 200, 200))
     End Sub

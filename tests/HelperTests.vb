@@ -73,14 +73,14 @@ Public Class HelperTests
         Assert.Equal("4", m.getKeyInputNumeric(Keys.Back))
     End Sub
 
-    '' Ticks the rocket as the script does, until it explodes or the ticks run out.
+    '' Ticks the rocket as the script does; the tick it explodes on, or one past the last.
     Private Shared Function Fly(ByVal r As Rocket, ByVal ticks As Integer) As Integer
         For i As Integer = 1 To ticks
             World.Advance(10)
             r.Tick()
             If Not r.launched Then Return i
         Next
-        Return ticks
+        Return ticks + 1
     End Function
 
     <Fact>
@@ -102,12 +102,12 @@ Public Class HelperTests
 
     <Fact>
     Public Sub Rocket_ArmsAtOnceOnlyWithoutTargetAndTimesOut()
-        World.CreatePed("M_Y_GANGER", New Vector3(1, 0, 0))
-        Dim idle As New Rocket("cj_rpg_rocket", 0, New Vector3(0, 0, 1))
-        Dim aimed As New Rocket("cj_rpg_rocket", 0, New Vector3(0, 0, 1))
-        aimed.setTarget_Vector(New Vector3(0, 1000, 1))
-        idle.shoot(New Vector3(0, 0, 1))
-        aimed.shoot(New Vector3(0, 0, 1))
+        World.CreatePed("M_Y_GANGER", New Vector3(101, 0, 0))
+        Dim idle As New Rocket("cj_rpg_rocket", 0, New Vector3(100, 0, 1))
+        Dim aimed As New Rocket("cj_rpg_rocket", 0, New Vector3(100, 0, 1))
+        aimed.setTarget_Vector(New Vector3(100, 1000, 1))
+        idle.shoot(New Vector3(100, 0, 1))
+        aimed.shoot(New Vector3(100, 0, 1))
         Assert.Equal(1, Fly(idle, 1))
         Assert.Equal(100, Fly(aimed, 101))
         Assert.False(aimed.launched)

@@ -62,8 +62,8 @@ Namespace GTA.Native
                 Case "SET_CHAR_DEFAULT_COMPONENT_VARIATION"
                     p.Drawable.Clear()
                     p.Textures.Clear()
-                Case "SET_CHAR_PROP_INDEX"
-                    p.Props(CInt(args(1))) = CInt(Num(args(2)))
+                Case "SET_CHAR_PROP_INDEX"  '' A negative index names no prop and changes nothing
+                    If Num(args(2)) >= 0 Then p.Props(CInt(args(1))) = CInt(Num(args(2)))
                 Case "CLEAR_ALL_CHAR_PROPS"
                     p.Props.Clear()
                 Case "GET_SOUND_ID", "START_PTFX", "START_PTFX_ON_PED", "START_PTFX_ON_PED_BONE", "START_PTFX_ON_OBJ", "START_PTFX_ON_VEH"

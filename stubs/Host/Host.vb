@@ -66,10 +66,8 @@ Public Module Host
             Case "console"
                 ForEachScript("ConsoleCommand", Sub(s) s.RaiseConsoleCommand(rest))
             Case "script"
-                For Each s As Script In Scripts
-                    ForEachScript("script command", Sub(target) target.SendScriptCommand(s, rest, New ObjectCollection))
-                    Exit For
-                Next
+                Dim sender As Script = Scripts.FirstOrDefault  ''As sent by another script
+                ForEachScript("script command", Sub(target) target.SendScriptCommand(sender, rest, New ObjectCollection))
             Case "draw"
                 ForEachScript("PerFrameDrawing", Sub(s) s.RaisePerFrameDrawing())
             Case "goto"
@@ -134,7 +132,7 @@ Public Module Host
     End Function
 
     Private Function Describe(ByVal e As Entity) As String
-        Dim text As String = e.ToString & " at " & e.Position.ToString & " heading " & e.Heading.ToString("0.#", CultureInfo.InvariantCulture) & If(e.Visible, " visible", " hidden")
+        Dim text As String = e.ToString & " at " & e.Position.ToString & " heading " & e.Rotation.Z.ToString("0.#", CultureInfo.InvariantCulture) & If(e.Visible, " visible", " hidden")
         If e.FreezePosition Then text &= " frozen"
         If Not e.Collision Then text &= " no-collision"
         If e.Velocity <> Vector3.Zero Then text &= " velocity " & e.Velocity.ToString

@@ -45,15 +45,6 @@ Namespace GTA
             End Set
         End Property
 
-        Public Property Heading As Single
-            Get
-                Return Rotation.Z
-            End Get
-            Set(ByVal value As Single)
-                rot.Z = value
-            End Set
-        End Property
-
         Public ReadOnly Property Direction As Vector3
             Get
                 Return Helper.RotationToDirection(Rotation)

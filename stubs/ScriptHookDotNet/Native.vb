@@ -87,7 +87,7 @@ Namespace GTA.Native
                     answer = loadedAnims.Contains(CStr(args(0)))
                 Case "ATTACH_OBJECT_TO_CAR", "ATTACH_OBJECT_TO_OBJECT", "ATTACH_CAR_TO_OBJECT", "ATTACH_PED_TO_OBJECT"
                     e.AttachTo(DirectCast(args(1), Entity), Vec(args, 3), Vec(args, 6))
-                Case "DETACH_OBJECT", "DETACH_CAR", "DETACH_PED"
+                Case "DETACH_OBJECT", "DETACH_CAR"
                     e.Detach()
                 Case "SET_CAR_COLLISION", "SET_CHAR_COLLISION"
                     e.Collision = CBool(args(1))

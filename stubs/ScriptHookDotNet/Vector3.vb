@@ -55,14 +55,8 @@ Namespace GTA
         Public Shared Operator -(ByVal a As Vector3, ByVal b As Vector3) As Vector3
             Return New Vector3(a.X - b.X, a.Y - b.Y, a.Z - b.Z)
         End Operator
-        Public Shared Operator -(ByVal a As Vector3) As Vector3
-            Return New Vector3(-a.X, -a.Y, -a.Z)
-        End Operator
         Public Shared Operator *(ByVal a As Vector3, ByVal f As Single) As Vector3
             Return New Vector3(a.X * f, a.Y * f, a.Z * f)
-        End Operator
-        Public Shared Operator *(ByVal f As Single, ByVal a As Vector3) As Vector3
-            Return a * f
         End Operator
         Public Shared Operator =(ByVal a As Vector3, ByVal b As Vector3) As Boolean
             Return a.X = b.X AndAlso a.Y = b.Y AndAlso a.Z = b.Z

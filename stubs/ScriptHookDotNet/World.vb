@@ -260,12 +260,10 @@ Namespace GTA
 
     Public Enum AnimationFlags
         None = 0
-        Unknown01 = 1
     End Enum
 
     Public Enum PedType
         CivMale
-        CivFemale
         Cop
     End Enum
 

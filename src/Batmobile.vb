@@ -424,7 +424,7 @@ Public Class Batmobile
             ' 800 and so on down to 0. The cap of 5 counts places still active from earlier
             ' releases, so no more than five ever exist at once.
             If releasingSmokeTime Mod 100 = 0 AndAlso smokePlacesList.Count < 5 Then
-                tmpSmokePlace = New TSmokePlaces(Player.Character.CurrentVehicle.Position.ToGround, 1)
+                tmpSmokePlace = New TSmokePlaces(Me.lastCar.Position.ToGround, 1)
                 smokePlacesList.Add(tmpSmokePlace)
             End If
         End If
@@ -542,14 +542,14 @@ Public Class Batmobile
                 dir.Z += Me.pitchFix  ''Some fix for pitch
                 Dim rot As Vector3 = Helper.DirectionToRotation(dir, 0)  ''Rotation
                 Dim dirToCentralize As Double = rot.X - Game.LocalPlayer.Character.CurrentVehicle.Rotation.X  ''Direction to centralize the pitch while shooting
-                dir = Helper.RotationToDirection(rot)
 
                 ' When the shot points more than 2 below the car's pitch, rot.X is held at the
-                ' car's pitch minus 2.6. After this point only the tracer effect uses rot, because
-                ' dir was already rebuilt on the line above.
+                ' car's pitch minus 2.6. dir is then rebuilt from rot, so the bullet and the
+                ' tracer both keep to the clamp.
                 If dirToCentralize < -2 Then  ''If looking direction pitch is positive, do control
                     rot.X = Game.LocalPlayer.Character.CurrentVehicle.Rotation.X - 2.6
                 End If
+                dir = Helper.RotationToDirection(rot)
 
                 Dim vMinigunRay As Vector3 = Me.minigun.Position + Vector3.WorldUp * 0.3F + dir  ''Vector to generate ray - start
                 ' Within 16 degrees of the car's heading, the ray start moves 3 more units along
@@ -1234,7 +1234,7 @@ Ignore_Bring:
             ' countdown also runs while the player is outside the car.
             For Each g As TGrenade In Me.Grenades
                 Try
-                    g.tick(Me.grenadesStep, Player.Character.CurrentVehicle)
+                    g.tick(Me.grenadesStep, Me.lastCar)
                 Catch
                 End Try
             Next
@@ -1681,7 +1681,7 @@ Ignore_Bring:
             Me.miniGun_right.car = lastCar
             Me.miniGun_right.idle()
             Me.miniGun_right.aimAt(lastCar.Direction)
-            Me.miniGun_left.MGRot.Z = Helper.DegreeToRadian(90)
+            Me.miniGun_right.MGRot.Z = Helper.DegreeToRadian(90)
         Else
             ' On entering a different car of the Batmobile model, lastCar is updated and every
             ' grenade and minigun is reattached to it.

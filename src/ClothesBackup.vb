@@ -60,7 +60,7 @@ Public Class ClothesBackup
         ' are removed.
         [Function].Call("CLEAR_ALL_CHAR_PROPS", p)
         For i As Short = 0 To 8
-            [Function].Call("SET_CHAR_PROP_INDEX", p, i, prop(i))
+            [Function].Call("SET_CHAR_PROP_INDEX", p, i, prop(i).Value)
         Next
     End Sub
 

@@ -42,8 +42,9 @@ Public Class Menuz
         items.Add(tmpItem)
     End Sub
     ''' <summary>
-    ''' An empty name removes the row at index and leaves index unchanged. Only the first matching
-    ''' name is removed. Exit For stops the For Each right after the list changes.
+    ''' An empty name removes the row at index. Only the first matching name is removed. Exit For
+    ''' stops the For Each right after the list changes. An index left past the end moves to the
+    ''' last row.
     ''' </summary>
     Sub remove(Optional ByVal sName As String = "")
         If sName <> "" Then
@@ -56,6 +57,7 @@ Public Class Menuz
         Else
             items.RemoveAt(index)
         End If
+        If index > items.Count - 1 Then index = items.Count - 1
 
 
     End Sub

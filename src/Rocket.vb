@@ -202,6 +202,7 @@ Public Class Rocket
                 ' collision.
                 If locked_vector3 = Vector3.Zero AndAlso locked_ped Is Nothing AndAlso locked_vehicle Is Nothing Then
                     readyToBlow = True
+                    Native.Function.Call("SET_OBJECT_RECORDS_COLLISIONS", r, True)
                 Else
                     If locked_vector3 <> Vector3.Zero Then
                         explodePos = locked_vector3

@@ -297,7 +297,8 @@ Public Class SomeNativeCalls
             ' Only the object's rotation is used, so it goes anywhere within 25 units of the world
             ' origin.
             targetObejctAux = World.CreateObject("cj_dart_1", Vector3.Zero.Around(25))
-        Else
+        End If
+        If Not targetObejctAux Is Nothing Then
             targetObejctAux.FreezePosition = True
             targetObejctAux.Visible = False
             targetObejctAux.Collision = False

@@ -51,6 +51,7 @@ Public Class HelperTests
         Assert.DoesNotContain("B2", frame)
         Assert.DoesNotContain("""B""", frame)
         Assert.Contains("""C2""", frame)
+        Assert.Equal("x", m.getKeyInput(Keys.X))
     End Sub
 
     <Fact>

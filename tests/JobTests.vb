@@ -211,6 +211,11 @@ Public Class JobTests
         Assert.Contains("Recharging smoke...", Run("key C", "draw"))
         Run("leave", "goto " & Spot(car.Position + New Vector3(60, 0, 0)), "tick 110")
         Assert.False(Game.LocalPlayer.IgnoredByEveryone)
+        Start()
+        InBatmobile()
+        out = Run("key C", "tick 5", "leave", "tick 50")
+        Assert.DoesNotContain("error in", out)
+        Assert.Equal(5, Text.RegularExpressions.Regex.Matches(out, "START_PTFX\(""water_carwash_mist"", [^)]*, 1\) =").Count)
     End Sub
 
     <Fact>

@@ -123,6 +123,7 @@ Namespace GTA
 
     Public Class [Object]
         Inherits Entity
+        Friend RecordsCollisions As Boolean  '' Host side: set by SET_OBJECT_RECORDS_COLLISIONS
         Friend Sub New(ByVal model As Model, ByVal position As Vector3)
             MyBase.New(model, position)
         End Sub

@@ -36,8 +36,7 @@ Namespace GTA.Native
             Return Convert.ToString(value, CultureInfo.InvariantCulture)
         End Function
 
-        Private Shared Function Num(ByVal value As Object) As Single
-            If TypeOf value Is Pointer Then value = DirectCast(value, Pointer).Value
+        Private Shared Function Num(ByVal value As Object) As Single  '' A Pointer is no number
             Return Convert.ToSingle(value, CultureInfo.InvariantCulture)
         End Function
 
@@ -78,9 +77,11 @@ Namespace GTA.Native
                     answer = DirectCast(args(0), Player).WantedLevel > CInt(args(1))
                 Case "IS_VEH_DRIVEABLE"
                     answer = e IsNot Nothing AndAlso e.Exists AndAlso DirectCast(e, Vehicle).EngineHealth > 0
-                Case "HAS_OBJECT_COLLIDED_WITH_ANYTHING"
+                Case "SET_OBJECT_RECORDS_COLLISIONS"
+                    DirectCast(e, [Object]).RecordsCollisions = CBool(args(1))
+                Case "HAS_OBJECT_COLLIDED_WITH_ANYTHING"  '' Only while collisions are recorded
                     Dim pos As Vector3 = e.Position
-                    answer = pos.Z <= 0 OrElse World.Entities.Any(Function(o) (TypeOf o Is Ped OrElse TypeOf o Is Vehicle) AndAlso o IsNot e.AttachedTo AndAlso o.Position.DistanceTo(pos) <= 2)
+                    answer = DirectCast(e, [Object]).RecordsCollisions AndAlso (pos.Z <= 0 OrElse World.Entities.Any(Function(o) (TypeOf o Is Ped OrElse TypeOf o Is Vehicle) AndAlso o IsNot e.AttachedTo AndAlso o.Position.DistanceTo(pos) <= 2))
                 Case "REQUEST_ANIMS"
                     loadedAnims.Add(CStr(args(0)))
                 Case "HAVE_ANIMS_LOADED"

@@ -810,10 +810,9 @@ Public Class Batmobile
                         Me.mMenu.Hide()
                     ElseIf mMenu.index = 5 Then
                         Me.msg("Changing model...", 3000)
-                        Dim sAux As Model = Player.Model
                         ' The clothes backup is taken while still in the original model and
                         ' restored only after switching back to it.
-                        If sAux.Hash = mPlayerModel.Hash Then
+                        If Player.Model.Hash = mPlayerModel.Hash Then
                             clothesBack.getClothesInfo(Player.Character)
                             Player.Model = mBatmanModel
                             mMenu.updateDescription("", "Restore player model")
@@ -1169,8 +1168,7 @@ Ignore_Bring:
                         ' the car's position. Each is scattered within 1 unit and dropped to the
                         ' ground.
                         Dim v As Vector3 = Me.lastCar.Position - Me.lastCar.Direction * 4 - Me.lastCar.Direction * j
-                        Dim v1 As Vector3 = v.Around(1)
-                        World.StartFire(v1.ToGround)
+                        World.StartFire(v.Around(1).ToGround)
                     Next
                 Else
                     Me.timeThrowFlamesGenerateFire -= Interval
@@ -1254,7 +1252,7 @@ Ignore_Bring:
                     If Player.Character.Animation.isPlaying(animSetCarIdle, "get_in_ds") Then
                         Dim lcar As Vehicle = Player.Character.CurrentVehicle
                         Player.Character.Task.ClearAllImmediately()
-                        myNative.securePlayAnim(Player.Character, animSetCarConv, "get_in_ds", 8, CType(0, AnimationFlags))
+                        myNative.securePlayAnim(Player.Character, animSetCarConv, "get_in_ds", 8, AnimationFlags.None)
                         ' The entry animation is replayed from animSetCarConv, and the script
                         ' blocks in 10 ms waits until it passes 80 percent. The player is then
                         ' warped into the car captured before the tasks were cleared.
@@ -1509,8 +1507,7 @@ Ignore_Bring:
             ' while that length is below 0.7, which is about 41 degrees off the car's heading. For
             ' example, looking straight ahead at size 1.5 gives 100 * 0.7 * 1.5 = 105.
             Dim angleCam As Vector3 = Game.CurrentCamera.Direction - Player.Character.CurrentVehicle.Direction
-            Dim angleLen As Double = angleCam.Length
-            Dim propIntensity As Double = 0.7 - angleLen
+            Dim propIntensity As Double = 0.7 - angleCam.Length
             If propIntensity > 0 Then
                 myNative.drawCorona(Player.Character.CurrentVehicle.GetOffsetPosition(Vector3.RelativeBack * 2.35F + Vector3.RelativeBottom * 0.15F), 100 * propIntensity * Me.propelerFXSize, 200, 200, 100)
             End If

@@ -84,7 +84,7 @@ Public Class Rocket
     Public Sub New(ByVal rocket_model As String, ByVal create_timeout As Short, ByVal pos As Vector3) 'timeout < 0 : no timeout, timeout 0 : try once
         'Wait until missile is loaded in the scene
         Do While r Is Nothing
-            r = GTA.World.CreateObject(CType(rocket_model, Model), pos)
+            r = GTA.World.CreateObject(rocket_model, pos)
             Game.WaitInCurrentScript(100)
             If create_timeout > -1 Then
                 create_timeout -= 100
@@ -259,17 +259,14 @@ Public Class Rocket
 
                     ' Radius and push grow with force, e.g. force 2 gives 10 for both.
                     Dim explosion_distance As Double = 5 * explosion_force
-                    Dim pds As Ped() = World.GetPeds(explodePos, explosion_distance)
-
-                    For Each p As Ped In pds
+                    For Each p As Ped In World.GetPeds(explodePos, explosion_distance)
                         If Not p Is Nothing Then
                             ' Balance time is 3000 per unit of force, e.g. 3000 at force 1.
                             p.Euphoria.BodyBalance.Start(3000 * explosion_force)
                             p.ApplyForce(Vector3.Normalize(p.Position - explodePos) * explosion_distance, Vector3.WorldNorth * explosion_force) 'manual push
                         End If
                     Next
-                    Dim vehs As Vehicle() = World.GetVehicles(explodePos, explosion_distance)
-                    For Each veh As Vehicle In vehs
+                    For Each veh As Vehicle In World.GetVehicles(explodePos, explosion_distance)
                         If Not veh Is Nothing Then veh.ApplyForce(Vector3.Normalize(veh.Position - explodePos) * explosion_distance, Vector3.WorldNorth * explosion_force)
                     Next
                 End If

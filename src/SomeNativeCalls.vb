@@ -61,11 +61,10 @@ Public Class SomeNativeCalls
                 Dim newSpot As Vector3
                 Dim targetBone As Vector3
 
-                Dim vHUD As New Vector3
-                vHUD = Game.CurrentCamera.Rotation
+                Dim vHUD As Vector3 = Game.CurrentCamera.Rotation
                 ' The helper object copies the camera rotation but spins its Y angle, so offsets
                 ' taken from it circle the target while facing the viewer.
-                vHUD.Y = CType(targetHUDRotation, Single)
+                vHUD.Y = targetHUDRotation
                 targetObejctAux.Rotation = vHUD
 
                 ' The angle goes 0, 10, ... 360 and then back to 0, moving 10 degrees on each
@@ -86,7 +85,7 @@ Public Class SomeNativeCalls
                     ' Position minus GetOffsetPosition is only the rotated offset vector, so where
                     ' the helper object sits does not matter. For a ped the four markers sit 0.25
                     ' units from the head.
-                    newSpot = targetBone + targetObejctAux.Position - targetObejctAux.GetOffsetPosition(Vector3.RelativeRight * CType(extraHealthLen, Single))
+                    newSpot = targetBone + targetObejctAux.Position - targetObejctAux.GetOffsetPosition(Vector3.RelativeRight * extraHealthLen)
 
                 ElseIf Not vTarget Is Nothing Then
                     multiplierScale = 2
@@ -94,7 +93,7 @@ Public Class SomeNativeCalls
                     targetBone = vTarget.Position
                     extraHealthLen = 1
                     ' For a vehicle the arm is 1 * 2 = 2 units from its centre.
-                    newSpot = targetBone + targetObejctAux.Position - targetObejctAux.GetOffsetPosition(Vector3.RelativeRight * CType(extraHealthLen, Single) * CType(multiplierScale, Single))
+                    newSpot = targetBone + targetObejctAux.Position - targetObejctAux.GetOffsetPosition(Vector3.RelativeRight * extraHealthLen * multiplierScale)
 
                     'TOP LINES
                     GTA.Native.Function.Call("draw_corona", targetBone.X, targetBone.Y, targetBone.Z, multiplierWidth * 100 * 0.8, 0, 0, red, green, blue)
@@ -110,20 +109,20 @@ Public Class SomeNativeCalls
                 GTA.Native.Function.Call("DRAW_CHECKPOINT", newSpot.X, newSpot.Y, newSpot.Z, multiplierWidth, red, green, blue)
 
                 'Right
-                newSpot = targetBone + targetObejctAux.Position - targetObejctAux.GetOffsetPosition(Vector3.RelativeLeft * CType(extraHealthLen, Single) * CType(multiplierScale, Single))
+                newSpot = targetBone + targetObejctAux.Position - targetObejctAux.GetOffsetPosition(Vector3.RelativeLeft * extraHealthLen * multiplierScale)
 
                 GTA.Native.Function.Call("draw_corona", newSpot.X, newSpot.Y, newSpot.Z, multiplierWidth * 100, 0, 0, red, green, blue)
                 GTA.Native.Function.Call("DRAW_CHECKPOINT", newSpot.X, newSpot.Y, newSpot.Z, multiplierWidth, red, green, blue)
 
                 'SECOND
                 'Top
-                newSpot = targetBone + targetObejctAux.Position - targetObejctAux.GetOffsetPosition(Vector3.RelativeBottom * CType(extraHealthLen, Single) * CType(multiplierScale, Single))
+                newSpot = targetBone + targetObejctAux.Position - targetObejctAux.GetOffsetPosition(Vector3.RelativeBottom * extraHealthLen * multiplierScale)
 
                 GTA.Native.Function.Call("draw_corona", newSpot.X, newSpot.Y, newSpot.Z, multiplierWidth * 100, 0, 0, red, green, blue)
                 GTA.Native.Function.Call("DRAW_CHECKPOINT", newSpot.X, newSpot.Y, newSpot.Z, multiplierWidth, red, green, blue)
 
                 'Bottom
-                newSpot = targetBone + targetObejctAux.Position - targetObejctAux.GetOffsetPosition(Vector3.RelativeTop * CType(extraHealthLen, Single) * CType(multiplierScale, Single))
+                newSpot = targetBone + targetObejctAux.Position - targetObejctAux.GetOffsetPosition(Vector3.RelativeTop * extraHealthLen * multiplierScale)
 
                 GTA.Native.Function.Call("draw_corona", newSpot.X, newSpot.Y, newSpot.Z, multiplierWidth * 100, 0, 0, red, green, blue)
                 GTA.Native.Function.Call("DRAW_CHECKPOINT", newSpot.X, newSpot.Y, newSpot.Z, multiplierWidth, red, green, blue)
@@ -260,13 +259,13 @@ Public Class SomeNativeCalls
     'Sometimes when you set a task to play a special animation, sometimes the task don't start inmediatelly.
     'So I made this method that wait for some secods to be sure that the task has started so you can affect that animation with native calls.
     Public Function securePlayAnim(ByVal p As GTA.Ped, ByVal animset As GTA.AnimationSet, ByVal animName As String, ByVal speed As Double, Optional ByVal animFlag As GTA.AnimationFlags = GTA.AnimationFlags.None) As Boolean
-        p.Animation.Play(animset, animName, CSng(speed), animFlag)
+        p.Animation.Play(animset, animName, speed, animFlag)
         ' Waits up to 100 ms in all, checking every 10 ms.
         Dim timeoutMS As Double = 10 * 10 'Todo el tiempo en milisegundos que espera a que se empiece a reproducir la animacion
         Dim lapseMS As Double = 10
         Do While timeoutMS > 0 AndAlso Not p.Animation.isPlaying(animset, animName)
             timeoutMS -= lapseMS
-            GTA.Game.WaitInCurrentScript(CInt(lapseMS))
+            GTA.Game.WaitInCurrentScript(lapseMS)
         Loop
         ' Gives False when the animation was not seen playing before the time ran out. The caller
         ' should then not apply anim natives to it.

@@ -2,7 +2,7 @@ Imports GTA
 
 Public Class SomeNativeCalls
 #Region "sphere Object"
-    Dim targetObejctAux As GTA.Object = Nothing
+    Dim targetObjectAux As GTA.Object = Nothing
 #End Region
     'Returns max wanted Level
     Public Function getWantedLevel() As Integer
@@ -51,7 +51,7 @@ Public Class SomeNativeCalls
         Try
             ' The first call only creates the helper object and draws nothing; drawing starts on a
             ' later call.
-            If Not targetObejctAux Is Nothing Then
+            If Not targetObjectAux Is Nothing Then
                 'HUD try
 
                 Dim multiplierScale As Double = 1
@@ -65,7 +65,7 @@ Public Class SomeNativeCalls
                 ' The helper object copies the camera rotation but spins its Y angle, so offsets
                 ' taken from it circle the target while facing the viewer.
                 vHUD.Y = targetHUDRotation
-                targetObejctAux.Rotation = vHUD
+                targetObjectAux.Rotation = vHUD
 
                 ' The angle goes 0, 10, ... 360 and then back to 0, moving 10 degrees on each
                 ' call.
@@ -85,7 +85,7 @@ Public Class SomeNativeCalls
                     ' Position minus GetOffsetPosition is only the rotated offset vector, so where
                     ' the helper object sits does not matter. For a ped the four markers sit 0.25
                     ' units from the head.
-                    newSpot = targetBone + targetObejctAux.Position - targetObejctAux.GetOffsetPosition(Vector3.RelativeRight * extraHealthLen)
+                    newSpot = targetBone + targetObjectAux.Position - targetObjectAux.GetOffsetPosition(Vector3.RelativeRight * extraHealthLen)
 
                 ElseIf Not vTarget Is Nothing Then
                     multiplierScale = 2
@@ -93,7 +93,7 @@ Public Class SomeNativeCalls
                     targetBone = vTarget.Position
                     extraHealthLen = 1
                     ' For a vehicle the arm is 1 * 2 = 2 units from its centre.
-                    newSpot = targetBone + targetObejctAux.Position - targetObejctAux.GetOffsetPosition(Vector3.RelativeRight * extraHealthLen * multiplierScale)
+                    newSpot = targetBone + targetObjectAux.Position - targetObjectAux.GetOffsetPosition(Vector3.RelativeRight * extraHealthLen * multiplierScale)
 
                     'TOP LINES
                     GTA.Native.Function.Call("draw_corona", targetBone.X, targetBone.Y, targetBone.Z, multiplierWidth * 100 * 0.8, 0, 0, red, green, blue)
@@ -109,20 +109,20 @@ Public Class SomeNativeCalls
                 GTA.Native.Function.Call("DRAW_CHECKPOINT", newSpot.X, newSpot.Y, newSpot.Z, multiplierWidth, red, green, blue)
 
                 'Right
-                newSpot = targetBone + targetObejctAux.Position - targetObejctAux.GetOffsetPosition(Vector3.RelativeLeft * extraHealthLen * multiplierScale)
+                newSpot = targetBone + targetObjectAux.Position - targetObjectAux.GetOffsetPosition(Vector3.RelativeLeft * extraHealthLen * multiplierScale)
 
                 GTA.Native.Function.Call("draw_corona", newSpot.X, newSpot.Y, newSpot.Z, multiplierWidth * 100, 0, 0, red, green, blue)
                 GTA.Native.Function.Call("DRAW_CHECKPOINT", newSpot.X, newSpot.Y, newSpot.Z, multiplierWidth, red, green, blue)
 
                 'SECOND
                 'Top
-                newSpot = targetBone + targetObejctAux.Position - targetObejctAux.GetOffsetPosition(Vector3.RelativeBottom * extraHealthLen * multiplierScale)
+                newSpot = targetBone + targetObjectAux.Position - targetObjectAux.GetOffsetPosition(Vector3.RelativeBottom * extraHealthLen * multiplierScale)
 
                 GTA.Native.Function.Call("draw_corona", newSpot.X, newSpot.Y, newSpot.Z, multiplierWidth * 100, 0, 0, red, green, blue)
                 GTA.Native.Function.Call("DRAW_CHECKPOINT", newSpot.X, newSpot.Y, newSpot.Z, multiplierWidth, red, green, blue)
 
                 'Bottom
-                newSpot = targetBone + targetObejctAux.Position - targetObejctAux.GetOffsetPosition(Vector3.RelativeTop * extraHealthLen * multiplierScale)
+                newSpot = targetBone + targetObjectAux.Position - targetObjectAux.GetOffsetPosition(Vector3.RelativeTop * extraHealthLen * multiplierScale)
 
                 GTA.Native.Function.Call("draw_corona", newSpot.X, newSpot.Y, newSpot.Z, multiplierWidth * 100, 0, 0, red, green, blue)
                 GTA.Native.Function.Call("DRAW_CHECKPOINT", newSpot.X, newSpot.Y, newSpot.Z, multiplierWidth, red, green, blue)
@@ -292,18 +292,18 @@ Public Class SomeNativeCalls
 #Region "Objects"
 
     Public Function createObjects() As Boolean
-        If targetObejctAux Is Nothing Then
+        If targetObjectAux Is Nothing Then
             ' Only the object's rotation is used, so it goes anywhere within 25 units of the world
             ' origin.
-            targetObejctAux = World.CreateObject("cj_dart_1", Vector3.Zero.Around(25))
+            targetObjectAux = World.CreateObject("cj_dart_1", Vector3.Zero.Around(25))
         End If
-        If Not targetObejctAux Is Nothing Then
-            targetObejctAux.FreezePosition = True
-            targetObejctAux.Visible = False
-            targetObejctAux.Collision = False
+        If Not targetObjectAux Is Nothing Then
+            targetObjectAux.FreezePosition = True
+            targetObjectAux.Visible = False
+            targetObjectAux.Collision = False
 
         End If
-        Return Not targetObejctAux Is Nothing
+        Return Not targetObjectAux Is Nothing
     End Function
 
 #End Region
